@@ -168,7 +168,7 @@ Public Class Appload
     Private Sub ComportMngrAppload_ProgressEvent(ByVal sender As Object, ByVal e As ComportAppload.ProgressEventArgs) Handles ComportMngrAppload.ProgressEvent
         Select Case ApploadPhase
             Case phaseAppload.Connect
-                If e.EventType = ComportInstaller.progressEventType.ReceiveEnded Then
+                If e.EventType = ComportAppload.progressEventType.Connected Then
                     UpdatePhaseAppload(phaseAppload.GetDeviceOsVersion)
                 End If
             Case phaseAppload.GetDeviceOsVersion

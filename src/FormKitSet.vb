@@ -80,6 +80,21 @@ Public Class FormKitSet
 
         frmMain.g_kitEnable = True
 
+        ReadKitInfo(frmMain)
+        Me.LabelKitIdString.Text = frmMain.g_kitId
+
+        ' Choosing a new kit always turns sending on.
+        Me.CheckBoxKitSend.Checked = True
+        If Me.CheckBoxKitSend.Checked = False Then
+            Me.CheckBoxKitSend.Checked = True
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Sets frmMain.g_kitInfo and g_kitId from the kit in frmMain.g_kitData.
+    ''' </summary>
+    Friend Shared Sub ReadKitInfo(ByVal frmMain As FormMain)
         ' Copies the clone-set item into unmanaged memory so it can be read as KitInfo. The item
         ' must hold at least SizeOf(KitInfo) bytes or Marshal.Copy throws. The memory is freed
         ' once PtrToStructure has copied it into a managed value.
@@ -95,14 +110,6 @@ Public Class FormKitSet
                         .stDate.da_year.ToString & "/" & .stDate.da_mon.ToString & "/" & .stDate.da_day.ToString & " " &
                         .stTime.ti_hour.ToString & ":" & .stTime.ti_min.ToString & ":" & .stTime.ti_sec.ToString
         End With
-        Me.LabelKitIdString.Text = frmMain.g_kitId
-
-        ' Choosing a new kit always turns sending on.
-        Me.CheckBoxKitSend.Checked = True
-        If Me.CheckBoxKitSend.Checked = False Then
-            Me.CheckBoxKitSend.Checked = True
-        End If
-
     End Sub
 
     Private Sub CheckBoxKitSend_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBoxKitSend.CheckedChanged

@@ -665,7 +665,7 @@ Public Class FormPacInstall
         ' listed below is dropped.
         If PacPhase = phasePac.SendRequest Then
             Select Case e.EventType
-                Case ComportPacInstaller.receivedEventType.EnterRDSECEvent100
+                Case ComportPacInstaller.receivedEventType.DataEvent
                     '
                     ' read message from peer
                     '
@@ -796,7 +796,7 @@ Public Class FormPacInstall
             End Select
         ElseIf PacPhase = phasePac.CopyPacFile Then
             Select Case e.EventType
-                Case ComportPacInstaller.receivedEventType.EnterRDSECEvent100
+                Case ComportPacInstaller.receivedEventType.DataEvent
                     '
                     '
                     Dim msgStorageInfo As New PacRemoteMessageResponse
@@ -819,7 +819,7 @@ Public Class FormPacInstall
             '
         ElseIf PacPhase = phasePac.SendKitRequest Then
             Select Case e.EventType
-                Case ComportPacInstaller.receivedEventType.EnterRDSECEvent100
+                Case ComportPacInstaller.receivedEventType.DataEvent
                     '
                     ' read message from peer
                     '
@@ -867,7 +867,7 @@ Public Class FormPacInstall
             '
         ElseIf PacPhase = phasePac.CopyKitFile Then
             Select Case e.EventType
-                Case ComportPacInstaller.receivedEventType.EnterRDSECEvent100
+                Case ComportPacInstaller.receivedEventType.DataEvent
                     '
                     '
                     Dim msgStorageInfo As New PacRemoteMessageResponse
@@ -889,7 +889,7 @@ Public Class FormPacInstall
             '
         ElseIf PacPhase = phasePac.WaitKitResult Then
             Select Case e.EventType
-                Case ComportPacInstaller.receivedEventType.EnterRDSECEvent100
+                Case ComportPacInstaller.receivedEventType.DataEvent
                     '
                     '
                     Dim msgUpdateResult As New PacRemoteMessageResponse
