@@ -52,21 +52,29 @@ Friend NotInheritable Class RunningProgram
     End Sub
 
     ''' <summary>
-    ''' Starts the program with the sample package, agreeing to the licence when it asks.
+    ''' Starts the program with the sample package, agreeing to the licence when it asks, and waits
+    ''' for its main window.
     ''' </summary>
     Friend Shared Function Start(Optional ByVal culture As String = "en-US", Optional ByVal package As String = Nothing) As RunningProgram
         Dim program As New RunningProgram({If(package, Sample("sample.PAC"))}, culture)
-        WaitUntil(Function() Find(Of Form2)() IsNot Nothing Or Find(Of FormMain)() IsNot Nothing)
-        Dim eula As Form2 = Find(Of Form2)()
-        If eula IsNot Nothing Then
-            OnUi(eula, Sub()
-                         eula.RB_Agree.Checked = True
-                         eula.BT_Continue.PerformClick()
-                     End Sub)
-        End If
+        program.AgreeIfAsked()
         WaitUntil(Function() Find(Of FormMain)() IsNot Nothing AndAlso Find(Of FormMain)().PortDetector IsNot Nothing)
         Return program
     End Function
+
+    ''' <summary>
+    ''' Waits for the program's first window, and agrees to the licence when that is it.
+    ''' </summary>
+    Friend Sub AgreeIfAsked()
+        WaitUntil(Function() Find(Of Form)(notMain:=True) IsNot Nothing OrElse (Main IsNot Nothing AndAlso Main.PortDetector IsNot Nothing))
+        Dim eula As Form2 = Find(Of Form2)()
+        If eula IsNot Nothing Then
+            OnUi(eula, Sub()
+                           eula.RB_Agree.Checked = True
+                           eula.BT_Continue.PerformClick()
+                       End Sub)
+        End If
+    End Sub
 
     Friend ReadOnly Property Main As FormMain
         Get
@@ -80,9 +88,9 @@ Friend NotInheritable Class RunningProgram
         End Get
     End Property
 
-    Friend Shared Function Find(Of T As Form)(Optional ByVal text As String = Nothing) As T
+    Friend Shared Function Find(Of T As Form)(Optional ByVal text As String = Nothing, Optional ByVal notMain As Boolean = False) As T
         Try
-            Return Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible And (text Is Nothing OrElse f.Text = text))
+            Return Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) Not f.IsDisposed And f.Visible And (text Is Nothing OrElse f.Text = text) And Not (notMain And TypeOf f Is FormMain))
         Catch ex As InvalidOperationException
             Return Nothing
         End Try
@@ -105,6 +113,13 @@ Friend NotInheritable Class RunningProgram
             If Date.Now > limit Then Throw New TimeoutException("Waited " & seconds & " s in vain.")
             Thread.Sleep(100)
         End While
+    End Sub
+
+    ''' <summary>
+    ''' Clicks a button without waiting for what it opens to close.
+    ''' </summary>
+    Friend Shared Sub Click(ByVal button As Button)
+        button.BeginInvoke(New Action(Sub() button.PerformClick()))
     End Sub
 
     ''' <summary>
@@ -134,10 +149,10 @@ Friend NotInheritable Class RunningProgram
     ''' </summary>
     Friend Sub ClickRowButton(ByVal serial As String)
         Dim grid As DataGridView = Main.DataGridView1
-        OnUi(Main, Sub()
-                       Dim e As New DataGridViewCellEventArgs(Main.ColumnButton.Index, Main.ptrDevList.IndexOf(Main.ptrDevList.First(Function(x) x.Serial = serial)))
-                       GetType(DataGridView).GetMethod("OnCellContentClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(grid, New Object() {e})
-                   End Sub)
+        Main.BeginInvoke(New Action(Sub()
+                                        Dim e As New DataGridViewCellEventArgs(Main.ColumnButton.Index, Main.ptrDevList.IndexOf(Main.ptrDevList.First(Function(x) x.Serial = serial)))
+                                        GetType(DataGridView).GetMethod("OnCellContentClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(grid, New Object() {e})
+                                    End Sub))
     End Sub
 
     ''' <summary>
@@ -145,13 +160,18 @@ Friend NotInheritable Class RunningProgram
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Dim main As FormMain = Me.Main
-        If main IsNot Nothing Then OnUi(main, Sub() main.Close())
-        thread.Join(10000)
-        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            Try
-                OnUi(f, Sub() f.Dispose())
-            Catch ex As Exception
-            End Try
-        Next
+        If main IsNot Nothing Then
+            OnUi(main, Sub() main.g_kitRepeatTestEnable = False)
+            WaitUntil(Function() Read(main, Function() main.ActivityCount) = 0, 90)
+        End If
+        If main IsNot Nothing Then
+            OnUi(main, Sub()
+                           For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot main).ToList()
+                               f.Dispose()
+                           Next
+                           main.Close()
+                       End Sub)
+        End If
+        Assert.True(thread.Join(10000))
     End Sub
 End Class

@@ -1,0 +1,119 @@
+''' <summary>
+''' One test a job, each from the program's own start with stand-in scanners on the bus.
+''' </summary>
+Public Class JobTests
+    Implements IDisposable
+
+    Private Const OTHER_VERSION As String = "version=TH15J17M"
+    ''' <summary>
+    ''' Runs every part of sample.PAC already, so that a verify sends no package.
+    ''' </summary>
+    Private Const THIS_VERSION As String = "os=TH15J19M boot=B0105 opnstd=OPN0300 wlan=WL0712"
+
+    Public Sub New()
+        For Each f As String In {FormMain.KIT_FILE, FormMain.CONFIG_KIT_FILE}
+            File.Delete(Path.Combine(RunningProgram.DataFolder, f))
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        RemotePacInstaller.My.Settings("Regulatory") = ""
+        RemotePacInstaller.My.Settings("ForceEnglish") = False
+        RemotePacInstaller.My.Settings("KitRepeatTest") = False
+    End Sub
+
+    Private Shared Function WriteFile(ByVal bytes() As Byte) As String
+        Dim name As String = Path.GetTempFileName()
+        File.WriteAllBytes(name, bytes)
+        Return name
+    End Function
+
+    ''' <summary>
+    ''' Kit sending on, with sample.KIT as the kit, as the kit settings save them.
+    ''' </summary>
+    Private Shared Sub EnableKit()
+        Directory.CreateDirectory(RunningProgram.DataFolder)
+        File.Copy(RunningProgram.Sample("sample.KIT"), Path.Combine(RunningProgram.DataFolder, FormMain.KIT_FILE), True)
+        File.WriteAllText(Path.Combine(RunningProgram.DataFolder, FormMain.CONFIG_KIT_FILE), "<kit><KitEnable>1</KitEnable><KitDeleteUserfile>0</KitDeleteUserfile></kit>")
+    End Sub
+
+    Public Shared Iterator Function RefusedPackages() As IEnumerable(Of Object())
+        Dim good() As Byte = File.ReadAllBytes(RunningProgram.Sample("sample.PAC"))
+        Dim otherSignature() As Byte = good.Clone()
+        otherSignature(0) = Asc("X")
+        Yield {otherSignature, MSG_SIGNATURE_ERROR(0)}
+        Dim truncated(100) As Byte
+        Array.Copy(good, truncated, truncated.Length)
+        Yield {truncated, MSG_SIGNATURE_ERROR(0)}
+        Dim unsupportedOs() As Byte = good.Clone()
+        unsupportedOs(36 + 32 + 4 + 3) = Asc("4") ' the OS item's version: TH14J19M
+        Yield {unsupportedOs, MSG_SIGNATURE_ERROR(0)}
+        Dim wrongChecksum() As Byte = good.Clone()
+        wrongChecksum(36 + 4 * 32) += CByte(1)
+        Yield {wrongChecksum, MSG_CHECKSUM_ERROR(0)}
+    End Function
+
+    <Theory, MemberData(NameOf(RefusedPackages))>
+    Public Sub APackageThatCannotBeUsedIsRefusedAndTheProgramEnds(ByVal package() As Byte, ByVal message As String)
+        Using program As New RunningProgram({WriteFile(package)})
+            program.AgreeIfAsked()
+            Assert.Equal(message, RunningProgram.AnswerMessageBox(MSG_ERROR_TITLE(0), DialogResult.OK))
+            RunningProgram.WaitUntil(Function() program.Ended)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheLicenceShowsAgainWithCloseOnly()
+        Using program As RunningProgram = RunningProgram.Start()
+            RunningProgram.Click(program.Main.ButtonLicense)
+            RunningProgram.WaitUntil(Function() RunningProgram.Find(Of Form2)() IsNot Nothing)
+            Dim eula As Form2 = RunningProgram.Find(Of Form2)()
+            Assert.True(RunningProgram.Read(eula, Function() eula.BT_Close.Visible And Not eula.BT_Continue.Visible And Not eula.RB_Agree.Visible))
+            RunningProgram.Click(eula.BT_Close)
+            RunningProgram.WaitUntil(Function() RunningProgram.Find(Of Form2)() Is Nothing)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheListShowsEachAttachedScannerAndDropsOneThatIsPulledOut()
+        RunningProgram.SetBus("port=COM11 serial=11001 location=L11 " & OTHER_VERSION,
+                              "port=COM12 serial=11002 location=L12 " & THIS_VERSION,
+                              "port=COM13 serial=11003 location=L13 noserial=1",
+                              "port=COM14 serial=11004 location=L14 rev=0101",
+                              "port=COM15 serial=11005 location=L15",
+                              "port=COM15 serial=11006 location=L16",
+                              "port=COM16 serial=11007 location=L17 hwid=USB\VID_1234&PID_0001&REV_0100")
+        Using program As RunningProgram = RunningProgram.Start()
+            RunningProgram.WaitUntil(Function() RunningProgram.Read(program.Main, Function() program.Main.ptrDevList.Count) = 5)
+            Dim rows As List(Of DeviceListItem) = RunningProgram.Read(program.Main, Function() program.Main.ptrDevList.ToList())
+            Dim show = Function(x As DeviceListItem) x.Version & "|" & x.StatusMsg & "|" & x.ButtonText & "|" & x.IsFormatRequired
+            Assert.Equal("TH15J17M|" & MSG_DIFFERENT_VERSION(0) & "|Update|False", show(rows.Single(Function(x) x.Serial = "11001")))
+            Assert.Equal("TH15J19M|" & MSG_SAME_VERSION(0) & "|Verify|False", show(rows.Single(Function(x) x.Serial = "11002")))
+            Assert.Equal("N/A|" & MSG_OLD_VERSION(0) & "|Update|False", show(rows.Single(Function(x) x.Serial = "N/A")))
+            Assert.Equal("TH15J17M|" & MSG_DIFFERENT_VERSION(0) & "|Update|True", show(rows.Single(Function(x) x.Serial = "11004")))
+            Assert.Equal("TH15J17M|(COM15)" & MSG_DUPLICATE(0) & "||False", show(rows.Single(Function(x) x.PortName = "COM15")))
+
+            File.WriteAllLines(RunningProgram.BusFile, File.ReadAllLines(RunningProgram.BusFile).Skip(1))
+            RunningProgram.WaitUntil(Function() program.Row("11001") Is Nothing)
+            Assert.Equal(4, RunningProgram.Read(program.Main, Function() program.Main.ptrDevList.Count))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UpdateBringsScannersToThisUpdateAfterAFormatWarning()
+        RunningProgram.SetBus("port=COM21 serial=21001 location=L21 " & OTHER_VERSION,
+                              "port=COM22 serial=21002 location=L22 noserial=1 os=TH15J12 boot=B0100",
+                              "port=COM23 serial=21003 location=L23 rev=0101")
+        Using program As RunningProgram = RunningProgram.Start()
+            RunningProgram.WaitUntil(Function() RunningProgram.Read(program.Main, Function() program.Main.ptrDevList.Count) = 3)
+            program.ClickRowButton("21003")
+            Assert.Equal(MSG_FORMAT_WARNING(0), RunningProgram.AnswerMessageBox(MSG_WARNING_TITLE(0), DialogResult.No))
+            program.ClickRowButton("21001")
+            program.ClickRowButton("N/A")
+            program.WaitForStatus("21001", DeviceListItem.statusValue.verified)
+            program.WaitForStatus("21002", DeviceListItem.statusValue.verified)
+            Assert.Equal("TH15J19M", program.Row("21001").Version)
+            Assert.Equal(MSG_DIFFERENT_VERSION(0), program.Row("21003").StatusMsg)
+        End Using
+    End Sub
+End Class
