@@ -132,7 +132,7 @@ Public Class ComportManagerPacInstaller
     Private Sub Raise_ProgressEvent(e As ComportPacInstaller.ProgressEventArgs)
         ' this part of code is executing in Serial Port event thread 
         ' (async call)
-        _UserForm.Invoke(New delegateEventInUiThread(Of ComportPacInstaller.ProgressEventArgs)(AddressOf ProgressEventInUiThread), e)
+        _UserForm.BeginInvoke(New delegateEventInUiThread(Of ComportPacInstaller.ProgressEventArgs)(AddressOf ProgressEventInUiThread), e)
     End Sub
 
     Private Sub ProgressEventInUiThread(e As ComportPacInstaller.ProgressEventArgs)

@@ -106,6 +106,9 @@ Public Class FormMain
         g_kitRepeatTestEnable = My.Settings.KitRepeatTest
 
         DataGridView1.DataSource = ptrDevList
+    End Sub
+
+    Private Sub FormMain_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
         PortDetector = New ComportDetector(Me)
         TimerScan.Start()
     End Sub

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' One test a job, each from the program's own start with stand-in scanners on the bus.
 ''' </summary>
-Public Class JobTests
+Partial Public Class JobTests
     Implements IDisposable
 
     Private Const OTHER_VERSION As String = "version=TH15J17M"
@@ -114,6 +114,128 @@ Public Class JobTests
             program.WaitForStatus("21002", DeviceListItem.statusValue.verified)
             Assert.Equal("TH15J19M", program.Row("21001").Version)
             Assert.Equal(MSG_DIFFERENT_VERSION(0), program.Row("21003").StatusMsg)
+        End Using
+    End Sub
+End Class
+
+Partial Public Class JobTests
+    <Theory>
+    <InlineData("", "0", False)>
+    <InlineData("FCC", "0", True)>
+    <InlineData("FCC", "1", False)>
+    Public Sub VerifySendsOnlyWhatDiffersAndTheRegulatorySettingOverridesThePackage(ByVal setting As String, ByVal scannerRegulatory As String, ByVal packageSent As Boolean)
+        RemotePacInstaller.My.Settings("Regulatory") = setting
+        RunningProgram.SetBus("port=COM31 serial=31001 location=L31 regulatory=" & scannerRegulatory & " " & THIS_VERSION)
+        Using program As RunningProgram = RunningProgram.Start()
+            RunningProgram.WaitUntil(Function() program.Row("31001") IsNot Nothing)
+            Assert.Equal(MSG_VERIFY_BUTTON(0), program.Row("31001").ButtonText)
+            program.ClickRowButton("31001")
+            Dim sawUpdating As Boolean = False
+            RunningProgram.WaitUntil(Function()
+                                         Dim row As DeviceListItem = program.Row("31001")
+                                         sawUpdating = sawUpdating Or row.Version = "@Updating"
+                                         Return row.status = DeviceListItem.statusValue.verified
+                                     End Function, 60)
+            Assert.Equal(packageSent, sawUpdating)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub KitSettingsCheckTheChosenKitAndAreReadAgainAtTheNextStart()
+        Dim wrongChecksum() As Byte = File.ReadAllBytes(RunningProgram.Sample("sample.KIT"))
+        wrongChecksum(36 + 3 * 32) += CByte(1)
+        Using program As RunningProgram = RunningProgram.Start()
+            RunningProgram.Click(program.Main.ButtonKit)
+            RunningProgram.WaitUntil(Function() RunningProgram.Find(Of FormKitSet)() IsNot Nothing)
+            Dim kitSet As FormKitSet = RunningProgram.Find(Of FormKitSet)()
+            For Each refused As String() In {New String() {RunningProgram.Sample("sample.PAC"), MSG_SIGNATURE_ERROR(0)},
+                                             New String() {WriteFile(wrongChecksum), MSG_CHECKSUM_ERROR(0)}}
+                RunningProgram.Click(kitSet.ButtonSelectKit)
+                RunningProgram.ChooseFile(kitSet.OpenFileDialog1, refused(0))
+                Assert.Equal(refused(1), RunningProgram.AnswerMessageBox(MSG_ERROR_TITLE(0), DialogResult.OK))
+            Next
+            Assert.False(RunningProgram.Read(kitSet, Function() kitSet.CheckBoxKitSend.Visible))
+            RunningProgram.Click(kitSet.ButtonSelectKit)
+            RunningProgram.ChooseFile(kitSet.OpenFileDialog1, RunningProgram.Sample("sample.KIT"))
+            RunningProgram.WaitUntil(Function() RunningProgram.Read(kitSet, Function() kitSet.LabelKitIdString.Text) = "SAMPLE 2026/12/1 10:20:30")
+            RunningProgram.OnUi(kitSet, Sub() kitSet.CheckBoxUserfileDelete.Checked = True)
+            RunningProgram.Click(kitSet.ButtonOk)
+            RunningProgram.WaitUntil(Function() RunningProgram.Find(Of FormKitSet)() Is Nothing)
+        End Using
+        Using program As RunningProgram = RunningProgram.Start()
+            Dim main As FormMain = program.Main
+            Assert.Equal("SAMPLE 2026/12/1 10:20:30|True|True", RunningProgram.Read(main, Function() main.g_kitId & "|" & main.g_kitEnable & "|" & main.g_kitDeleteUserfile))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheKitGoesByTheKitButtonAndByItselfAfterAnUpdate()
+        EnableKit()
+        RunningProgram.SetBus("port=COM41 serial=41001 location=L41 " & OTHER_VERSION,
+                              "port=COM42 serial=41002 location=L42 " & THIS_VERSION)
+        Using program As RunningProgram = RunningProgram.Start()
+            RunningProgram.WaitUntil(Function() program.Row("41001") IsNot Nothing And program.Row("41002") IsNot Nothing)
+            Assert.Equal(MSG_KIT_BUTTON(0), program.Row("41002").ButtonText)
+            program.ClickRowButton("41001")
+            program.ClickRowButton("41002")
+            program.WaitForStatus("41002", DeviceListItem.statusValue.verifiedKit)
+            program.WaitForStatus("41001", DeviceListItem.statusValue.verifiedKit, 120)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheKitRepeatTestSendsTheKitAgainOnceItIsApplied()
+        RemotePacInstaller.My.Settings("KitRepeatTest") = True
+        EnableKit()
+        RunningProgram.SetBus("port=COM43 serial=43001 location=L43 " & THIS_VERSION)
+        Using program As RunningProgram = RunningProgram.Start()
+            RunningProgram.WaitUntil(Function() program.Row("43001") IsNot Nothing)
+            program.ClickRowButton("43001")
+            ' The second send's reply carries the kit that the first one left on the scanner.
+            RunningProgram.WaitUntil(Function()
+                                         Dim kit As KitInfo = program.Row("43001").Kit
+                                         Return kit.serialNo IsNot Nothing AndAlso Text.Encoding.ASCII.GetString(kit.serialNo).StartsWith("SAMPLE01")
+                                     End Function, 90)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData(False, 1)>
+    <InlineData(True, 0)>
+    Public Sub JapaneseTextsShowUnderAJapaneseCultureUnlessEnglishIsForced(ByVal forceEnglish As Boolean, ByVal lang As Integer)
+        RemotePacInstaller.My.Settings("ForceEnglish") = forceEnglish
+        RunningProgram.SetBus("port=COM51 serial=51001 location=L51 " & OTHER_VERSION)
+        Using program As RunningProgram = RunningProgram.Start("ja-JP")
+            RunningProgram.WaitUntil(Function() program.Row("51001") IsNot Nothing)
+            Dim main As FormMain = program.Main
+            Assert.Equal(MSG_SYSTEM_VERSION(lang) & ": TH15J19M", RunningProgram.Read(main, Function() main.LabelVersion.Text))
+            Assert.Equal({"Kit settings", "キット設定"}(lang), RunningProgram.Read(main, Function() main.ButtonKit.Text))
+            Assert.Equal(MSG_DIFFERENT_VERSION(lang) & "|" & MSG_UPDATE_BUTTON(lang), program.Row("51001").StatusMsg & "|" & program.Row("51001").ButtonText)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADebugBuildLogsTheListInAWindowTheUserCannotClose()
+        RunningProgram.SetBus("port=COM52 serial=52001 location=L52")
+        Using program As RunningProgram = RunningProgram.Start()
+            RunningProgram.WaitUntil(Function() RunningProgram.Find(Of Formlog)() IsNot Nothing)
+            Dim log As Formlog = RunningProgram.Find(Of Formlog)()
+            RunningProgram.WaitUntil(Function() RunningProgram.Read(log, Function() log.TextBox1.Text).Contains("AddDevice([52001]"))
+            RunningProgram.OnUi(log, Sub() log.Close())
+            Assert.True(RunningProgram.Read(log, Function() log.Visible))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AScannerPulledOutDuringAnUpdateEndsInAnError()
+        RunningProgram.SetBus("port=COM61 serial=61001 location=L61 " & OTHER_VERSION)
+        Using program As RunningProgram = RunningProgram.Start()
+            RunningProgram.WaitUntil(Function() program.Row("61001") IsNot Nothing)
+            program.ClickRowButton("61001")
+            RunningProgram.WaitUntil(Function() program.Row("61001").status <> DeviceListItem.statusValue.conn_WithSerial_DifferentVer)
+            File.WriteAllText(RunningProgram.BusFile, "")
+            RunningProgram.WaitUntil(Function() program.Row("61001").status = DeviceListItem.statusValue.ErrorMessage Or
+                                                 program.Row("61001").status = DeviceListItem.statusValue.ErrorMessage_discardable, 90)
         End Using
     End Sub
 End Class

@@ -123,6 +123,19 @@ Friend NotInheritable Class RunningProgram
     End Sub
 
     ''' <summary>
+    ''' Chooses a file in the open file dialog as a user would type its path and click Open.
+    ''' </summary>
+    Friend Shared Sub ChooseFile(ByVal dialog As FileDialog, ByVal fileName As String)
+        Dim field = Function(name As String) GetType(FileDialog).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog)
+        Dim form As Form = CType(field("form"), Form)
+        WaitUntil(Function() form.Visible)
+        form.BeginInvoke(New Action(Sub()
+                                        CType(field("fileNameComboBox"), ComboBox).Text = fileName
+                                        CType(field("openSaveButton"), Button).PerformClick()
+                                    End Sub))
+    End Sub
+
+    ''' <summary>
     ''' The text of the message box with this caption, which is then answered.
     ''' </summary>
     Friend Shared Function AnswerMessageBox(ByVal caption As String, ByVal answer As DialogResult) As String
