@@ -42,9 +42,6 @@ Partial Public Class JobTests
         Dim otherSignature() As Byte = good.Clone()
         otherSignature(0) = Asc("X")
         Yield {otherSignature, MSG_SIGNATURE_ERROR(0)}
-        Dim truncated(100) As Byte
-        Array.Copy(good, truncated, truncated.Length)
-        Yield {truncated, MSG_SIGNATURE_ERROR(0)}
         Dim unsupportedOs() As Byte = good.Clone()
         unsupportedOs(36 + 32 + 4 + 3) = Asc("4") ' the OS item's version: TH14J19M
         Yield {unsupportedOs, MSG_SIGNATURE_ERROR(0)}

@@ -225,7 +225,8 @@ Public Class RuleTests
         loader.SendOsUpdateCommand()
         Assert.Equal(0, Take(events).RemainingRecodrs)
         loader.Close()
-        Thread.Sleep(2000)
+        Thread.Sleep(500)
+        RunningProgram.WaitUntil(Function() ScannerBus.AttachedScanners().Any(Function(s) s.PortName = "COM72"))
 
         Dim port As New ComportPacInstaller("COM72")
         Dim received As New BlockingCollection(Of ComportPacInstaller.ReceivedEventArgs)
