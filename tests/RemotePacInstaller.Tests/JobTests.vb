@@ -166,6 +166,23 @@ Partial Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub TheKitSettingsLinkHandsTheManualToTheBrowser()
+        Dim opened As String = Path.GetTempFileName()
+        Environment.SetEnvironmentVariable("BROWSER", "sh " & WriteFile(Text.Encoding.ASCII.GetBytes("echo ""$@"" > " & opened & vbLf)) & " %s")
+        Using program As RunningProgram = RunningProgram.Start()
+            RunningProgram.Click(program.Main.ButtonKit)
+            RunningProgram.WaitUntil(Function() RunningProgram.Find(Of FormKitSet)() IsNot Nothing)
+            Dim kitSet As FormKitSet = RunningProgram.Find(Of FormKitSet)()
+            Dim link As LinkLabel = kitSet.LinkLabelMakeKit
+            kitSet.BeginInvoke(New Action(Sub() GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(link, {New LinkLabelLinkClickedEventArgs(link.Links(0))})))
+            RunningProgram.WaitUntil(Function() File.ReadAllText(opened).Contains("https://www.kit-manual.example/man/ja/sysm_KitMake.html"))
+            Assert.True(RunningProgram.Read(kitSet, Function() kitSet.Visible And link.LinkVisited))
+            RunningProgram.Click(kitSet.ButtonCnacel)
+            RunningProgram.WaitUntil(Function() RunningProgram.Find(Of FormKitSet)() Is Nothing)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheKitGoesByTheKitButtonAndByItselfAfterAnUpdate()
         EnableKit()
         RunningProgram.SetBus("port=COM41 serial=41001 location=L41 " & OTHER_VERSION,

@@ -10,13 +10,13 @@ Friend NotInheritable Class RunningProgram
     Implements IDisposable
 
     Friend Shared ReadOnly Root As String = FindRoot()
-    Friend Shared ReadOnly BusFile As String = Path.Combine(Path.GetTempPath(), "RemotePacInstaller.Tests." & Process.GetCurrentProcess().Id & ".txt")
+    Friend Shared ReadOnly BusFile As String = Path.Combine(Path.GetTempPath(), "RemotePacInstaller.Tests." & Guid.NewGuid().ToString("N") & ".txt")
     Friend Shared ReadOnly DataFolder As String
     Private ReadOnly thread As Thread
 
     Shared Sub New()
         ' The program's own data and saved settings go to a folder of this run.
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Path.GetTempPath(), "RemotePacInstaller.Tests." & Process.GetCurrentProcess().Id))
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Path.GetTempPath(), "RemotePacInstaller.Tests." & Guid.NewGuid().ToString("N")))
         DataFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "RemotePacInstaller")
         Environment.SetEnvironmentVariable("SCANNERS", BusFile)
         File.WriteAllText(BusFile, "")
