@@ -101,9 +101,9 @@ Module CommonModule
                                 ' time, until a serial number appears (or a descriptor, when no
                                 ' serial is required). A port that never gets one is left out.
                                 Dim nret As Integer = 20
-                                Dim cnt As Integer = 0
 
                                 While nret > 0
+                                    Dim cnt As Integer = 0
                                     For Each devPort As Win32DeviceMgmt.DeviceInfo In devPorts
                                         If devPort.name = portName Then
                                             ' After the 10-character "OPH-5000i[" prefix, the
@@ -112,7 +112,7 @@ Module CommonModule
                                             ' gives serial "12345" and version "TH15J17M".
                                             If devPort.bus_description.StartsWith("OPH-5000i[") Then
                                                 Dim desc_data As String = devPort.bus_description.Substring(10)
-                                                If desc_data.IndexOf("]") <> 0 Then
+                                                If desc_data.IndexOf("]") > 0 Then
                                                     serialno = desc_data.Substring(0, desc_data.IndexOf("]"))
                                                 End If
                                                 If desc_data.IndexOf(":") > 0 AndAlso desc_data.IndexOf(":") + 1 < desc_data.Length Then

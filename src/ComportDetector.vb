@@ -28,6 +28,7 @@ Public Class ComportDetector
     ''' Changes to other device types, such as volumes or interfaces, never trigger a rescan.
     ''' </summary>
     Private Const DBT_DEVTYP_PORT As UInt32 = &H3 ' serial or parallel
+    Private Const WM_DEVICECHANGE As Integer = &H219
     Private Enum DevChangeEvent As UInteger
         DBT_DEVICEARRIVAL = &H8000UI
         DBT_DEVICEREMOVECOMPLETE = &H8004UI
@@ -122,6 +123,7 @@ Public Class ComportDetector
     '''                          m_comportDetector.onDeviceChanged(m)
     ''' </remarks>
     Public Sub onDeviceChanged(ByRef m As Message)
+        If m.Msg <> WM_DEVICECHANGE Then Exit Sub
         Dim Ev As Integer
         Ev = CInt(m.WParam)
 
@@ -259,7 +261,11 @@ Public Class ComportDetector
     Private Sub Raise_DetectedEvent(ByVal e As DetectedEventArgs)
         ' Invoke waits for the handlers to finish, so the scan thread holds the lock while they
         ' run. A handler that waits for another scan to finish would block forever.
-        _UserForm.Invoke(New delegateEventInUiThread(Of DetectedEventArgs)(AddressOf DetectedEventInUiThread), New Object() {e})
+        Try
+            _UserForm.Invoke(New delegateEventInUiThread(Of DetectedEventArgs)(AddressOf DetectedEventInUiThread), New Object() {e})
+        Catch ex As Exception
+            ' Do nothing on closing the window.
+        End Try
     End Sub
 
     Private Sub DetectedEventInUiThread(ByVal e As DetectedEventArgs)

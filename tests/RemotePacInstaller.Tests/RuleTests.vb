@@ -150,6 +150,12 @@ Public Class RuleTests
                       "COM84|L85|81005|TH15J17M|False|True",
                       "COM84|L85|81005|TH15J17M|False|True"}, SearchScannerPorts(False).Select(show))
         Assert.Equal({"COM81", "COM83", "COM84", "COM84"}, SearchScannerPorts(True).Select(Function(p) p.PortName))
+        ' A serial that shows only after the first look at the port is no duplicate.
+        RunningProgram.SetBus("port=COM87 serial=87001 location=L87 noserial=1")
+        Dim search As Tasks.Task(Of List(Of CommonModule.ScannerPort)) = Tasks.Task.Run(Function() SearchScannerPorts(True))
+        Thread.Sleep(100)
+        File.WriteAllLines(RunningProgram.BusFile, {"port=COM87 serial=87001 location=L87"})
+        Assert.Equal({"COM87|L87|87001|TH15J17M|False|False"}, search.Result.Select(show))
     End Sub
 
     Private Shared Function Take(Of T)(ByVal events As BlockingCollection(Of T)) As T
@@ -174,6 +180,8 @@ Public Class RuleTests
                     Return d
                 End Function)
             Assert.Equal({"+COM86|False", "+COM88|True", "+COM89|False"}, {Take(events), Take(events), Take(events)})
+            ' Any other message, here a mouse wheel turned back, is no device change.
+            detector.onDeviceChanged(Message.Create(IntPtr.Zero, &H20A, New IntPtr(&HFF880000L), IntPtr.Zero))
             detector.ComportDetector_UpdataThread(New List(Of String) From {"L88", "L89"})
             Assert.Equal({"-COM88", "+COM88|False"}, {Take(events), Take(events)})
             File.WriteAllLines(RunningProgram.BusFile, File.ReadAllLines(RunningProgram.BusFile).Skip(1))
@@ -181,6 +189,11 @@ Public Class RuleTests
             detector.ComportDetector_UpdataThread(Nothing)
             Assert.Equal("-COM86", Take(events))
             Assert.Empty(events)
+            ' The detector of a window that is gone reads the list again without a fault.
+            Dim gone As Form = RunningProgram.Read(program.Main, Function() New Form())
+            Dim goneDetector As ComportDetector = RunningProgram.Read(program.Main, Function() New ComportDetector(gone))
+            RunningProgram.OnUi(program.Main, Sub() gone.Dispose())
+            goneDetector.ComportDetector_UpdataThread(New List(Of String) From {"L88"})
         End Using
     End Sub
 
