@@ -165,6 +165,7 @@ Public Class ComportAppload
             Thread.Sleep(500)
         Catch ex As Exception
             _error = True
+            RaiseEvent _ErrorEvent(New ComportAppload.ErrorEventArgs(Me, MSG_SEND_EXCEPTION(g_lang) + ":" + ex.ToString))
         End Try
     End Sub
 
@@ -235,12 +236,12 @@ Public Class ComportAppload
             buf(len + 1) = ETX
             len += END_LENGTH
 
-            ' The checksum is the XOR of every framed byte, including DLE STX, the escaped data
-            ' and DLE ETX. For data {&H41} the bytes 10 02 41 10 03 give &H40, so the record sent
-            ' is 10 02 41 10 03 40.
-            Dim bcc As Byte = 0
-            For index = 0 To len - 1
-                bcc = bcc Xor buf(index)
+            ' The checksum is the XOR of the data bytes, before DLE doubling, and ETX, as in the null
+            ' record 10 02 00 10 03 03. For data {&H41} it is &H42, so the record sent is 10 02 41
+            ' 10 03 42.
+            Dim bcc As Byte = ETX
+            For index = 0 To data.Length - 1
+                bcc = bcc Xor data(index)
             Next
             buf(len) = bcc
 
@@ -276,8 +277,7 @@ Public Class ComportAppload
                 If availLen > 0 Then
                     ' Pending bytes are appended after what is already buffered, so a reply split
                     ' across several events is put back together.
-                    portObj.Read(ByteBuf.Buf, ByteBuf.Length, availLen)
-                    ByteBuf.Length += availLen
+                    ByteBuf.Length += portObj.Read(ByteBuf.Buf, ByteBuf.Length, availLen)
                 End If
 
                 ' The first byte after the connect sequence decides the outcome. ACK starts the

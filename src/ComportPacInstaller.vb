@@ -118,8 +118,7 @@ Public Class ComportPacInstaller
             Try
                 bytes2read = portObj.BytesToRead
                 If bytes2read > 0 Then
-                    portObj.Read(ByteBuf.Buf, ByteBuf.Length, bytes2read)
-                    ByteBuf.Length += bytes2read
+                    ByteBuf.Length += portObj.Read(ByteBuf.Buf, ByteBuf.Length, bytes2read)
                 End If
                 If waitingAck Then
                     If ByteBuf.Length >= 4 Then
@@ -133,6 +132,7 @@ Public Class ComportPacInstaller
                             If ByteArrayCompare(ByteBuf.Buf, NACK, 4) = True Then
                                 ByteBuf.Remove(4) 'Remove NACK from Buffer
                                 portObj.Write(lastSentData, 0, lastSentData.Length)
+                                Exit Sub
                             Else
                                 If ByteArrayCompare(ByteBuf.Buf, DISCONNECT_REQ, 4) = True Then
                                     RaiseEvent _ReceivedEvent(New ReceivedEventArgs(Me, receivedEventType.DisconnectReqEvent, Nothing))
@@ -196,7 +196,7 @@ Public Class ComportPacInstaller
                     Throw New System.Exception(portObj.PortName & ":portObj_DataReceived:Invalid CheckSum")
                 End If
                 '----- Check Sequence -----
-                receiveSeqNo += 1
+                receiveSeqNo = CUShort((receiveSeqNo + 1) And &HFFFF)
                 If NewReceivedSeqNo <> receiveSeqNo Then
                     StartDone = False
                     MyClass.ByteBuf.Clear()
@@ -232,7 +232,7 @@ Public Class ComportPacInstaller
             'Seq No
             tmp(4) = sendSeqNo And &HFF
             tmp(4 + 1) = sendSeqNo >> 8
-            sendSeqNo += 1
+            sendSeqNo = CUShort((sendSeqNo + 1) And &HFFFF)
             'Packet Length
             tmp(4 + 2) = data.Length And &HFF
             tmp(4 + 3) = (data.Length >> 8) And &HFF

@@ -51,7 +51,9 @@ Public Class DataGridViewProgressCell
 
             ' Negative values draw neither bar nor text.
             If percentage >= 0.0 Then
-                g.FillRectangle(New SolidBrush(Color.FromArgb(203, 235, 108)), cellBounds.X + 0, cellBounds.Y + 5, Convert.ToInt32(percentage * cellBounds.Width - 4), cellBounds.Height - 10)
+                Using barBrush As New SolidBrush(Color.FromArgb(203, 235, 108))
+                    g.FillRectangle(barBrush, cellBounds.X + 0, cellBounds.Y + 5, Convert.ToInt32(percentage * cellBounds.Width - 4), cellBounds.Height - 10)
+                End Using
                 Dim fix As Integer = 0
                 If g_lang = 0 Then
                     fix = 2

@@ -236,8 +236,8 @@ Friend Class StandInScanner
     End Sub
 
     ''' <summary>
-    ''' DLE STX, data with each DLE doubled, DLE ETX, then the XOR of all bytes before it. Returns
-    ''' False while the record is incomplete.
+    ''' DLE STX, data with each DLE doubled, DLE ETX, then the XOR of the data (DLE once) and ETX.
+    ''' Returns False while the record is incomplete.
     ''' </summary>
     Private Function ParseRecord() As Boolean
         If inBuf.Count < 2 Then Return False
@@ -261,9 +261,9 @@ Friend Class StandInScanner
         End While
         If i + 2 >= inBuf.Count Then Return False
         Dim record() As Byte = Take(i + 3)
-        Dim bcc As Byte = 0
-        For k As Integer = 0 To record.Length - 2
-            bcc = bcc Xor record(k)
+        Dim bcc As Byte = &H3
+        For Each b As Byte In data
+            bcc = bcc Xor b
         Next
         If currentMode <> Mode.Loader Then Return True
         If bcc <> record(record.Length - 1) Then
