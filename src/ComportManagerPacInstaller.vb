@@ -67,14 +67,13 @@ Public Class ComportManagerPacInstaller
     End Class
     Private Delegate Sub delegateEventInUiThread(Of T)(e As T)
     ''' <summary>
-    ''' Invoke blocks this worker until the UI handler returns and rethrows the handler's exception
-    ''' here. The worker holds syncCurrentPort at this point, so a ConnectedEvent handler must not
-    ''' call CloseErrorPort or it will deadlock.
+    ''' BeginInvoke only posts the call, so this worker, which holds syncCurrentPort here, never
+    ''' waits for the UI thread, and the UI thread may call CloseErrorPort meanwhile.
     ''' </summary>
     Private Sub Raise_ConnectedEvent(e As ConnectedEventArgs)
         ' this part of code is executing in Serial Port event thread 
         ' (async call)
-        _UserForm.Invoke(New delegateEventInUiThread(Of ConnectedEventArgs)(AddressOf ConnectedEventInUiThread), e)
+        _UserForm.BeginInvoke(New delegateEventInUiThread(Of ConnectedEventArgs)(AddressOf ConnectedEventInUiThread), e)
     End Sub
 
     Private Sub ConnectedEventInUiThread(e As ConnectedEventArgs)
@@ -218,7 +217,7 @@ Public Class ComportManagerPacInstaller
     Public Sub CloseErrorPort()
         Abort()
         SyncLock (syncCurrentPort)
-            If CurrentOpenedPort IsNot Nothing And Me._isOpened And Not Me._isError Then
+            If CurrentOpenedPort IsNot Nothing And Me._isOpened Then
                 CurrentOpenedPort.Com.Close()
                 CurrentOpenedPort = Nothing
                 _isOpened = False
@@ -270,7 +269,7 @@ Public Class ComportManagerPacInstaller
     Private Sub UpdataThread(findConnectedPort As Boolean)
         ' do it in the special thread 
         Do
-            ' The lock is held for the whole pass, including the open and the synchronous
+            ' The lock is held for the whole pass, including the open and the posting of
             ' ConnectedEvent.
             SyncLock (syncCurrentPort)
 
@@ -302,7 +301,7 @@ Public Class ComportManagerPacInstaller
                                 Dim openedPort As New OpenedPort(com, port.Descriptor, port.SerialNumber, port.SystemVersion)
                                 Me.CurrentOpenedPort = openedPort
                                 Me._isOpened = True
-                                _UserForm.g_FormMain.PortDetector.ComportDetector_UpdataThread(Nothing)
+                                _UserForm.g_FormMain.PortDetector.UpdatePorts(Nothing)
                                 Raise_ConnectedEvent(New ConnectedEventArgs(com, com.portName, port.Descriptor, port.SerialNumber, port.SystemVersion))
 
                                 ' we need only one port
@@ -315,6 +314,7 @@ Public Class ComportManagerPacInstaller
                                 RemoveHandler com._ReceivedEvent, AddressOf Raise_ReceivedEvent
                                 RemoveHandler com._ProgressEvent, AddressOf Raise_ProgressEvent
                                 RemoveHandler com._ErrorEvent, AddressOf Raise_ErrorEvent
+                                com.Close()
                                 Me._isOpened = False
                                 Me.CurrentOpenedPort = Nothing
                                 Exit For
@@ -344,7 +344,7 @@ Public Class ComportManagerPacInstaller
                     RemoveHandler CurrentOpenedPort.Com._ReceivedEvent, AddressOf Raise_ReceivedEvent
                     RemoveHandler CurrentOpenedPort.Com._ProgressEvent, AddressOf Raise_ProgressEvent
                     RemoveHandler CurrentOpenedPort.Com._ErrorEvent, AddressOf Raise_ErrorEvent
-                    _UserForm.g_FormMain.PortDetector.ComportDetector_UpdataThread(Nothing)
+                    _UserForm.g_FormMain.PortDetector.UpdatePorts(Nothing)
                     ' No DisconnectedEvent is raised while the form is in the Terminate phase.
                     If _UserForm.PacPhase <> FormPacInstall.phasePac.Terminate Then
                         Raise_DisconnectedEvent(New DisconnectedEventArgs(CurrentOpenedPort.Com, CurrentOpenedPort.Com.portName))

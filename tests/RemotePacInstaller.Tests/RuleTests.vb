@@ -261,4 +261,26 @@ Public Class RuleTests
         Assert.Empty(errors)
         port.Close()
     End Sub
+
+    <Fact>
+    Public Sub TheUpdateWindowClosesItsPortWhileTheScannerConnectsWithoutHanging()
+        RunningProgram.SetBus("port=COM73 serial=73001 location=L73")
+        Using program As RunningProgram = RunningProgram.Start()
+            Dim frm As FormPacInstall = RunningProgram.Read(program.Main, Function()
+                                                                              Dim f As New FormPacInstall With {.g_FormMain = program.Main}
+                                                                              Dim handle As IntPtr = f.Handle
+                                                                              Return f
+                                                                          End Function)
+            Dim connected As New BlockingCollection(Of String)
+            ' The window is busy while the port opens, then gives up on the scanner (a time-out).
+            Dim closing As IAsyncResult = frm.BeginInvoke(New Action(Sub()
+                                                                          Dim manager As New ComportManagerPacInstaller(frm, "L73")
+                                                                          AddHandler manager.ConnectedEvent, Sub(sender, e) connected.Add(e.PortName)
+                                                                          Thread.Sleep(1500)
+                                                                          manager.CloseErrorPort()
+                                                                      End Sub))
+            Assert.True(closing.AsyncWaitHandle.WaitOne(10000), "the window hung")
+            Assert.Equal("COM73", Take(connected))
+        End Using
+    End Sub
 End Class
