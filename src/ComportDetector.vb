@@ -124,13 +124,10 @@ Public Class ComportDetector
     ''' </remarks>
     Public Sub onDeviceChanged(ByRef m As Message)
         If m.Msg <> WM_DEVICECHANGE Then Exit Sub
-        Dim Ev As Integer
-        Ev = CInt(m.WParam)
+        Dim devEventType As DevChangeEvent = CType(CInt(m.WParam), DevChangeEvent)
 
-        Dim mod_Ev As DevChangeEvent = CType(Ev, DevChangeEvent)
-
-        If (mod_Ev = DevChangeEvent.DBT_DEVICEARRIVAL) Or _
-           (mod_Ev = DevChangeEvent.DBT_DEVICEREMOVECOMPLETE) Then
+        If (devEventType = DevChangeEvent.DBT_DEVICEARRIVAL) Or _
+           (devEventType = DevChangeEvent.DBT_DEVICEREMOVECOMPLETE) Then
             Dim obj As Object = Marshal.PtrToStructure(m.LParam, GetType(DEV_BROADCAST_HDR))
             ' A null result leaves dbcp_devicetype at 0, which never matches DBT_DEVTYP_PORT, so
             ' nothing is rescanned.
@@ -151,7 +148,7 @@ Public Class ComportDetector
     ''' </summary>
     Public Sub UpdatePorts(ByVal offlineLocationList As List(Of String))
         'Create a new thread for USB detection
-        Dim th As New Thread(Sub(a0 As Object) Call Me.ComportDetector_UpdataThread(DirectCast(a0, List(Of String))))
+        Dim th As New Thread(Sub(locations As Object) Me.ComportDetector_UpdataThread(DirectCast(locations, List(Of String))))
         th.Priority = ThreadPriority.Highest
         th.Start(offlineLocationList)
     End Sub

@@ -258,9 +258,9 @@ Public Class ComportManagerPacInstaller
 
         ' A new Thread is a foreground thread by default, so a polling loop that has not found its
         ' port keeps the process alive until Abort.
-        Dim thr As New System.Threading.Thread(Sub(tr) Me.UpdataThread(tr))
+        Dim thr As New System.Threading.Thread(Sub(findPort) Me.UpdataThread(findPort))
         thr.Priority = System.Threading.ThreadPriority.Highest
-        thr.Start(CBool(findConnectedPort))
+        thr.Start(findConnectedPort)
     End Sub
     ''' <summary>
     ''' With findConnectedPort True this repeats every 200 ms. It stops when it opens the port,
