@@ -285,7 +285,7 @@ Public Class ComportAppload
                 ' stops keep-alive.
                 If waitingApploadConnection Then
                     If ByteBuf.Length >= 1 Then
-                        If ByteBuf.Buf(0) = &H6 Then
+                        If ByteBuf.Buf(0) = ACK Then
                             waitingApploadConnection = False
                             ByteBuf.Remove(1)
                             interval = KeepAliveInterval
@@ -383,7 +383,7 @@ Public Class ComportAppload
                 ElseIf waitingApploadVersionResponse Then
                     'Just to skip the initial ACK
                     If ByteBuf.Length > 0 Then
-                        If ByteBuf.Buf(0) = &H6 Then
+                        If ByteBuf.Buf(0) = ACK Then
                             ByteBuf.Remove(1)
                         End If
                     End If
@@ -426,7 +426,7 @@ Public Class ComportAppload
                 SyncLock sendQueuelockObject
                     If SendQueue.Count > 0 Then
                         Dim data As Byte() = SendQueue.Item(0)
-                        If data(0) = &H10 And data(1) = &H2 Then 'DLE and STX
+                        If data(0) = DLE And data(1) = STX Then
                             If ByteArrayCompare(data, NULL_RECORD, data.Length) Then
                                 waitingNullAck = True
                                 Thread.Sleep(1)
@@ -500,7 +500,7 @@ Public Class ComportAppload
                         ' portObj_DataReceived cannot process the reply before the flag says what
                         ' is expected. Items that are neither framed records nor the version
                         ' command are written without waiting for any reply.
-                        If data(0) = &H10 And data(1) = &H2 Then 'DLE and STX
+                        If data(0) = DLE And data(1) = STX Then
                             If ByteArrayCompare(data, NULL_RECORD, data.Length) Then
                                 waitingNullAck = True
                                 Thread.Sleep(1)

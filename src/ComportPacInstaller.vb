@@ -121,20 +121,20 @@ Public Class ComportPacInstaller
                     ByteBuf.Length += portObj.Read(ByteBuf.Buf, ByteBuf.Length, bytes2read)
                 End If
                 If waitingAck Then
-                    If ByteBuf.Length >= 4 Then
-                        If ByteArrayCompare(ByteBuf.Buf, ACK, 4) = True Then
+                    If ByteBuf.Length >= HEAD_LENGTH Then
+                        If ByteArrayCompare(ByteBuf.Buf, ACK, HEAD_LENGTH) = True Then
                             waitingAck = False
-                            ByteBuf.Remove(4) 'Remove ACK from Buffer
+                            ByteBuf.Remove(HEAD_LENGTH) 'Remove ACK from Buffer
                             If (SendQueue.Count Mod 20) = 0 Then
                                 RaiseEvent _ProgressEvent(New ProgressEventArgs(Me, SendQueue.Count))
                             End If
                         Else
-                            If ByteArrayCompare(ByteBuf.Buf, NACK, 4) = True Then
-                                ByteBuf.Remove(4) 'Remove NACK from Buffer
+                            If ByteArrayCompare(ByteBuf.Buf, NACK, HEAD_LENGTH) = True Then
+                                ByteBuf.Remove(HEAD_LENGTH) 'Remove NACK from Buffer
                                 portObj.Write(lastSentData, 0, lastSentData.Length)
                                 Exit Sub
                             Else
-                                If ByteArrayCompare(ByteBuf.Buf, DISCONNECT_REQ, 4) = True Then
+                                If ByteArrayCompare(ByteBuf.Buf, DISCONNECT_REQ, HEAD_LENGTH) = True Then
                                     RaiseEvent _ReceivedEvent(New ReceivedEventArgs(Me, receivedEventType.DisconnectReqEvent, Nothing))
                                 End If
                                 waitingAck = False
@@ -154,7 +154,7 @@ Public Class ComportPacInstaller
                         Dim tmp() As Byte
                         tmp = SendQueue(0)
                         portObj.Write(tmp, 0, tmp.Length)  'Start Sending
-                        If tmp.Length > 4 Then 'If Not ACK/NACK...
+                        If tmp.Length > HEAD_LENGTH Then 'If Not ACK/NACK...
                             '----- Save Sent Data for NACK -----
                             lastSentData = tmp
                             '----- Wait Reply -----
@@ -168,14 +168,14 @@ Public Class ComportPacInstaller
 
                 'Find Start mark
                 If StartDone = False Then
-                    If MyClass.ByteBuf.Length >= 4 Then
-                        If ByteArrayCompare(ByteBuf.Buf, START_MARK, 4) = True Then
+                    If MyClass.ByteBuf.Length >= HEAD_LENGTH Then
+                        If ByteArrayCompare(ByteBuf.Buf, START_MARK, HEAD_LENGTH) = True Then
                             StartDone = True
                         Else
-                            If ByteArrayCompare(ByteBuf.Buf, DISCONNECT_REQ, 4) = True Then
+                            If ByteArrayCompare(ByteBuf.Buf, DISCONNECT_REQ, HEAD_LENGTH) = True Then
                                 RaiseEvent _ReceivedEvent(New ReceivedEventArgs(Me, receivedEventType.DisconnectReqEvent, Nothing))
                             End If
-                            MyClass.ByteBuf.Remove(4)
+                            MyClass.ByteBuf.Remove(HEAD_LENGTH)
                             Exit Sub
                         End If
                     Else
@@ -207,7 +207,7 @@ Public Class ComportPacInstaller
                 MyClass.ByteBuf.Remove(4 + 4 + DataLength + 2)
                 StartDone = False
                 '----- Send Ack -----
-                portObj.Write(ACK, 0, 4)
+                portObj.Write(ACK, 0, HEAD_LENGTH)
             Catch ex As Exception
                 IsError = True
             End Try
@@ -277,7 +277,7 @@ Public Class ComportPacInstaller
                         Dim tmp() As Byte
                         tmp = SendQueue(0)
                         portObj.Write(tmp, 0, tmp.Length) 'Start Sending
-                        If tmp.Length > 4 Then 'If Not ACK/NACK...
+                        If tmp.Length > HEAD_LENGTH Then 'If Not ACK/NACK...
                             lastSentData = tmp
                             waitingAck = True
                         End If
@@ -300,10 +300,7 @@ Public Class ComportPacInstaller
         If _opened = False Then Exit Sub
         If _error = True Then Exit Sub
 
-        Dim tmp(HEAD_LENGTH - 1) As Byte            ' 追加
-
-        Array.Copy(data, tmp, HEAD_LENGTH)
-        portObj.Write(tmp, 0, tmp.Length)
+        portObj.Write(data, 0, HEAD_LENGTH)
 
         While portObj.BytesToWrite > 0
         End While
