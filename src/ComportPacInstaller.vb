@@ -256,12 +256,10 @@ Public Class ComportPacInstaller
 
     End Sub
 
-    '========================================== 追加部分 ==========================================
     Public Sub SendDisconnectAck()
         SendConnectionControl(DISCONNECT_ACK)
     End Sub
 
-    '---------------------------------- SendData 関数を切り分け ------
     Private Sub portObj_SendData()
         Dim IsError As Boolean = False
 
@@ -294,7 +292,6 @@ Public Class ComportPacInstaller
             End If
         End SyncLock
     End Sub
-    '----- End - SendData 関数を切り分け ------
 
     Private Sub SendConnectionControl(ByVal data() As Byte)
         If _opened = False Then Exit Sub
@@ -305,6 +302,5 @@ Public Class ComportPacInstaller
         While portObj.BytesToWrite > 0
         End While
     End Sub
-    '========================================== End - 追加部分 ==========================================
 
 End Class

@@ -7,8 +7,8 @@ Public Class FormPacInstall
     ''' When True, g_Regulatory decides the regulatory item instead of the package; only "ETSI" and
     ''' "FCC" have an effect.
     ''' </summary>
-    Public g_OverridesPacRegulatory As Boolean = False  ' Ver 1.0.6.0 add
-    Public g_Regulatory As String = ""             ' Ver 1.0.6.0 add
+    Public g_OverridesPacRegulatory As Boolean = False
+    Public g_Regulatory As String = ""
     Public g_item As DeviceListItem
     Public g_device As DeviceList
     Public g_keepLog As Boolean = False
@@ -747,7 +747,6 @@ Public Class FormPacInstall
                                 g_binDecoderBooster = g_pacData.itemOf(PAC_DATA_INFO.DataKind.SCANNERFW_BOOSTER)
                                 g_DataInfoDecoderBooster = g_pacData.itemInfoOf(PAC_DATA_INFO.DataKind.SCANNERFW_BOOSTER)
                             End If
-                            ' Ver 1.0.6.0
                             If g_OverridesPacRegulatory Then
                                 ' The override sends a 512-byte item whose first byte is 0 for
                                 ' ETSI or 1 for FCC. It is sent only when the target differs. Any
@@ -770,7 +769,6 @@ Public Class FormPacInstall
                                     g_binRegulatory = fileData
                                 End If
                             Else
-                                ' Ver 1.0.5.0
                                 ' compare current regulatory on PAC file is same as PngData
                                 If g_pacData.itemOf(PAC_DATA_INFO.DataKind.REGULATORY) IsNot Nothing Then
                                     ' Only the first byte of the package's regulatory item is
@@ -948,7 +946,6 @@ Public Class FormPacInstall
         CMD_PACREMOTE_BEGIN_PAC_DATA
         CMD_PACREMOTE_UPDATE_IMAGE_ACK
         CMD_PACREMOTE_NO_PAC_DATA
-        'Kit message add new enum
         KIT_REQUEST
         KIT_OPTION
         KIT_NOTIFY_VERSION
@@ -991,7 +988,7 @@ Public Class FormPacInstall
     '
     ' cmd:0x01
     '
-    Private Structure PacRemoteVersionMessage                             ' pac status   Kit message add new enum
+    Private Structure PacRemoteVersionMessage                             ' pac status
         Dim cmd As CMD_PACREMOTE                'PAC_OPTION:0x06
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=16)>
         Dim RDSEC_PacVer() As Byte              ' Rdsacen version in PAC file at the time of RDSEC.exe is started. meaningless if already update completed
