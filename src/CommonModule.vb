@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports System.Runtime.InteropServices.ComTypes
 
 ''' <summary>
 ''' Holds scanner discovery, the version gates and the two-language message table.

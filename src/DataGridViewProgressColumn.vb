@@ -42,7 +42,6 @@ Public Class DataGridViewProgressCell
             ' Example: 50 gives 0.5, and in a 104 px wide cell the bar is 0.5 * 104 - 4 = 48 px.
             Dim percentage As Single = (CSng(progressVal) / 100.0F)
 
-            Dim backColorBrush As New SolidBrush(cellStyle.BackColor)
             Dim foreColorBrush As Brush = New SolidBrush(cellStyle.ForeColor)
 
             ' The content foreground is masked out so that the base draws only the background,
@@ -63,7 +62,6 @@ Public Class DataGridViewProgressCell
                 g.DrawString(progressVal.ToString() & "%", cellStyle.Font, foreColorBrush, cellBounds.X + (cellBounds.Width / 2) - 24, cellBounds.Y + 5 + fix)
             End If
             foreColorBrush.Dispose()
-            backColorBrush.Dispose()
         Catch ex As Exception
             ' There was a problem with the value; must not be a number    
         End Try

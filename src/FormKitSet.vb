@@ -71,7 +71,6 @@ Public Class FormKitSet
         Me.CheckBoxUserfileDelete.Visible = True
 
         'キットファイル保存
-        Dim data As Byte() = frmMain.g_kitData.pacImage
         Dim miniStream As FileStream
         ' FileMode.Create replaces any earlier kit copy.
         miniStream = New FileStream(frmMain.LocalAppDataFolderForAssembly & "\" & FormMain.KIT_FILE, FileMode.Create, FileAccess.Write)
